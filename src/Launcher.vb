@@ -8,7 +8,7 @@ Imports Newtonsoft.Json
 Module Launcher
     Private ReadOnly m_strUnicentaKeyReg As String = "SOFTWARE\uniCenta\uniCenta oPOS"
     Private ReadOnly m_strUnicentaKeyReg64 As String = "SOFTWARE\WOW6432Node\uniCenta\uniCenta oPOS"
-    Private ReadOnly m_strUrlInfo As String = "https://updates.example/apps/TalviTix/"
+    Private ReadOnly m_strUrlInfo As String = My.Settings.UrlInfo
     Private UnicentaInstalled As Boolean = False
     Private UnicentaPath As String
     Private UnicentaVersion As String

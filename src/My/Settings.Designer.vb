@@ -72,6 +72,15 @@ Namespace My
                 Return CType(Me("Version"),String)
             End Get
         End Property
+        
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("https://updates.example/apps/TalviTix/")>  _
+        Public ReadOnly Property UrlInfo() As String
+            Get
+                Return CType(Me("UrlInfo"),String)
+            End Get
+        End Property
     End Class
 End Namespace
 
