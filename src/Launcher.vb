@@ -151,7 +151,7 @@ Module Launcher
             strKey = m_strUnicentaKeyReg
         End If
         UnicentaPath = GetRegValueCMD(strKey, "Location")
-        UnicentaVersion = GetRegValueCMD(m_strUnicentaKeyReg, "Version")
+        UnicentaVersion = GetRegValueCMD(strKey, "Version")
         InstalledUnicentaUpdateVersion = Version.Parse(My.Settings.InstalledUnicentaUpdateVersion)
 
         UnicentaInstalled = (UnicentaVersion = CurrentVersion)

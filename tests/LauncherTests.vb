@@ -15,6 +15,8 @@ Public Class LauncherTests
 
     <Fact>
     Public Sub UpdatesThePosFolderAndStartsIt()
+        ' A 64-bit till holds the POS program's version beside its folder, under WOW6432Node alone.
+        Registry.LocalMachine.DeleteSubKeyTree("SOFTWARE\uniCenta", False)
         Start()
         Assert.Contains("GET /TalviTixUpdate-4.5-1.0.0.3.zip", File.ReadAllText(Work & "/server.log"))
         Assert.True(Eventually(Function() File.Exists(Work & "/pos/lib/talvitix-update.txt")))
