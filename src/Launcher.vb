@@ -89,6 +89,8 @@ Module Launcher
         proc = New Process()
         proc.StartInfo = psi
         proc.Start()
+        proc.WaitForExit()
+        If proc.ExitCode <> 0 Then Throw New Exception("No se pudo copiar la actualización en " & UnicentaPath)
     End Sub
 
     Public Function GetRegValueCMD(ByVal RegKey As String, ByVal KeyValue As String) As String

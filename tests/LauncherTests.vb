@@ -19,9 +19,11 @@ Public Class LauncherTests
         Registry.LocalMachine.DeleteSubKeyTree("SOFTWARE\uniCenta", False)
         Start()
         Assert.Contains("GET /TalviTixUpdate-4.5-1.0.0.3.zip", File.ReadAllText(Work & "/server.log"))
-        Assert.True(Eventually(Function() File.Exists(Work & "/pos/lib/talvitix-update.txt")))
+        Assert.True(File.Exists(Work & "/pos/lib/talvitix-update.txt"))
         Dim config As String = Directory.GetFiles(UserSettings, "user.config", SearchOption.AllDirectories).Single()
         Assert.Contains("<value>1.0.0.3</value>", File.ReadAllText(config))
+        ' The update's version is recorded once its copy has ended.
+        Assert.True(Directory.GetLastWriteTimeUtc(Work & "/pos/lib") <= File.GetLastWriteTimeUtc(config))
     End Sub
 
     <Fact>
