@@ -140,6 +140,8 @@ Module Launcher
 
         reader = New StreamReader(response.GetResponseStream())
         jsonData = reader.ReadToEnd()
+        reader.Close()
+        response.Close()
         Dim jsonDataObject = JsonConvert.DeserializeObject(Of Dictionary(Of String, Object))(jsonData)
         PublishedUnicentaUpdateVersion = Version.Parse(jsonDataObject("PublishedUnicentaUpdateVersion"))
         UpdateZipName = jsonDataObject("UpdateZipName")
