@@ -58,8 +58,8 @@ Module Launcher
 
     Public Function IsUnicentaRunning() As Boolean
 
-        Dim mach As New ManagementObjectSearcher("root\CIMV2", "SELECT * FROM Win32_Process")
-        For Each proc As ManagementObject In mach.Get()
+        Dim searcher As New ManagementObjectSearcher("root\CIMV2", "SELECT * FROM Win32_Process")
+        For Each proc As ManagementObject In searcher.Get()
             If Not proc("CommandLine") Is Nothing Then
                 If proc("CommandLine").ToString().IndexOf(UnicentaPath + "\unicentaopos.jar") > 0 Then
                     Return True
