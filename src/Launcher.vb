@@ -96,9 +96,7 @@ Module Launcher
     Public Function GetRegValueCMD(ByVal RegKey As String, ByVal KeyValue As String) As String
         Try
             Dim Arguments As String = "query """ & "HKLM\" & RegKey & """ /v """ & KeyValue & """"
-            Dim regValue As String = Regex.Replace(GetExecAppWithParams("reg.exe", Arguments, False).Split(vbCrLf)(2), "\n.+" & KeyValue & "\ +.+\  ", "")
-
-            Return regValue
+            Return Regex.Replace(GetExecAppWithParams("reg.exe", Arguments, False).Split(vbCrLf)(2), "\n.+" & KeyValue & "\ +.+\  ", "")
         Catch ex As Exception
             Return ""
         End Try
